@@ -1,0 +1,139 @@
+Imports System.IO
+Imports System.Collections.Generic
+Imports System.Windows.Forms
+
+''' <summary>
+''' Same dialog as DriveSelectionForm, except that C: is never listed, so the user cannot pick the
+''' system drive.
+''' </summary>
+Public Class DriveSelectionForm1
+    Inherits Form
+
+    Private lst As ListBox
+    Private btnOK, btnCancel As Button
+    Private lblLaunch, lblCancel As Label
+    Private driveLetters As New List(Of String)
+    Private _selectedDrive As String = ""
+
+
+    Public Sub New()
+        Me.Text = "Choisir un lecteur"
+        Me.StartPosition = FormStartPosition.CenterParent
+        Me.FormBorderStyle = FormBorderStyle.FixedDialog
+        Me.ClientSize = New Size(550, 500)
+        Me.MaximizeBox = False
+        Me.MinimizeBox = False
+
+        ' ListBox
+        lst = New ListBox()
+        lst.Dock = DockStyle.Top
+        lst.Height = 420
+        lst.Font = New Font("Segoe UI", 10)
+        Me.Controls.Add(lst)
+
+        ' OK Button
+        btnOK = New Button()
+        btnOK.Text = "OK"
+        btnOK.Width = 80
+        btnOK.Height = 40
+        btnOK.Left = 80
+        btnOK.Top = 440
+        AddHandler btnOK.Click, AddressOf BtnOK_Click
+        Me.Controls.Add(btnOK)
+
+        ' Cancel Button
+        btnCancel = New Button()
+        btnCancel.Text = "Annuler"
+        btnCancel.Width = 110
+        btnCancel.Height = 40
+        btnCancel.Left = 180
+        btnCancel.Top = 440
+        AddHandler btnCancel.Click, AddressOf BtnCancel_Click
+        Me.Controls.Add(btnCancel)
+
+        Dim yPos As Integer = 20
+
+        LoadDrives()
+    End Sub
+
+    Private Sub LoadDrives()
+        lst.Items.Clear()
+        driveLetters.Clear()
+        For Each d As DriveInfo In DriveInfo.GetDrives()
+            ' C: is skipped before IsReady, so the system drive is never queried for readiness,
+            ' label or size.
+            If d.Name.StartsWith("C:\", StringComparison.OrdinalIgnoreCase) Then
+                Continue For
+            End If
+            If d.IsReady Then
+                driveLetters.Add(d.Name)
+                Dim label As String = d.Name
+                If Not String.IsNullOrEmpty(d.VolumeLabel) Then
+                    label &= " - " & d.VolumeLabel
+                End If
+                Try
+                    ' If reading the size fails, the drive still appears with an unknown-size
+                    ' label.
+                    label &= " (" & FormatBytes(d.TotalSize) & ")"
+                Catch ex As Exception
+                    label &= " (taille inconnue)"
+                End Try
+                lst.Items.Add(label)
+            End If
+        Next
+        ' The first remaining drive is preselected. If only C: exists the list is empty, and OK
+        ' only shows the prompt.
+        If lst.Items.Count > 0 Then lst.SelectedIndex = 0
+    End Sub
+
+    Private Function FormatBytes(bytes As Long) As String
+        If bytes <= 0 Then Return "0 B"
+        Dim sizes = {"B", "KB", "MB", "GB", "TB"}
+        Dim order = 0
+        Dim len As Double = bytes
+        ' The loop stops at TB, so larger sizes show as thousands of TB. 1099511627776 bytes gives
+        ' 1.00 TB.
+        While len >= 1024 AndAlso order < sizes.Length - 1
+            order += 1
+            len = len / 1024
+        End While
+        Return $"{len:N2} {sizes(order)}"
+    End Function
+
+    Private Sub BtnOK_Click(sender As Object, e As EventArgs)
+        If lst.SelectedIndex < 0 Then
+            MessageBox.Show("Sélectionne un lecteur.")
+            Return
+        End If
+        Dim str = lst.SelectedItem.ToString()
+        Dim letter As String = ""
+        If str.Length >= 2 Then
+            ' The first two characters of the item are the letter and colon, so "E:\ - Backup (…)"
+            ' becomes "E:\".
+            letter = str.Substring(0, 2)
+        Else
+            letter = str
+        End If
+        _selectedDrive = letter & "\"
+        ' Setting DialogResult before Close makes ShowDialog return OK, and the caller then reads
+        ' SelectedDrive.
+        Me.DialogResult = DialogResult.OK
+        Me.Close()
+    End Sub
+
+    Public ReadOnly Property SelectedDrive As String
+        Get
+            Return _selectedDrive
+        End Get
+    End Property
+
+    Private Sub BtnCancel_Click(sender As Object, e As EventArgs)
+        Me.DialogResult = DialogResult.Cancel
+        Me.Close()
+    End Sub
+
+    Private Sub DriveSelectionForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+
+    End Sub
+
+End Class
