@@ -10,6 +10,7 @@ Partial Public Class Form1
     Dim lblChooseDest3 As Label
     Dim lblLaunch3 As Label
     Dim targetPercent3 As Integer
+    Dim SelectedItems3 As New List(Of String)
     Dim spinner4 As CircularSpinner
     Dim progress4 As RoundedProgressBar
     Dim txtItems4 As TextBox
@@ -21,12 +22,17 @@ Partial Public Class Form1
     Dim lblChooseDest4 As Label
     Dim lblLaunch4 As Label
     Dim targetPercent4 As Integer
+    Dim SelectedItems4 As New List(Of String)
     Dim spinner5 As CircularSpinner
     Dim progress5 As RoundedProgressBar
     Dim lblPercent5 As Label
     Dim lblTimeRemaining5 As Label
+    Dim forceStopCopy3 As Boolean
     Dim forceStopCopy4 As Boolean
-    Private ReadOnly C_Win11Blue As Color
+    Dim forceStopCopy5 As Boolean
+    Dim targetPercent5 As Integer
+    Dim targetPercent As Integer
+    Private ReadOnly C_Win11Blue As Color = Color.FromArgb(0, 120, 212)
 
     ' --- Panel3 ---
     ' Crée les contrôles de sélection du lecteur dans Panel3

@@ -235,6 +235,23 @@ Partial Public Class Form1
         End If
     End Sub
 
+    ' Survol des boutons Lancer / Annuler : gris clair au survol, blanc en sortie, comme dans panel3
+    Private Sub LblLaunch5_MouseEnter(sender As Object, e As EventArgs)
+        lblLaunch5.BackColor = Color.FromArgb(220, 220, 220)
+    End Sub
+
+    Private Sub LblLaunch5_MouseLeave(sender As Object, e As EventArgs)
+        lblLaunch5.BackColor = Color.White
+    End Sub
+
+    Private Sub lblCancel5_MouseEnter(sender As Object, e As EventArgs)
+        lblCancel5.BackColor = Color.FromArgb(220, 220, 220)
+    End Sub
+
+    Private Sub lblCancel5_MouseLeave(sender As Object, e As EventArgs)
+        lblCancel5.BackColor = Color.White
+    End Sub
+
     ''' <summary>
     ''' Marshals to the UI thread with BeginInvoke, so a worker thread never waits here. The value
     ''' is clamped to 0–100, and the timer then eases the bar toward it.
@@ -499,6 +516,22 @@ Partial Public Class Form1
             EnableNavigationLabels()
             lblTimeRemaining.Text = "Création annulée"
         End If
+    End Sub
+
+    Private Sub LblLaunch_MouseEnter(sender As Object, e As EventArgs)
+        lblLaunch.BackColor = Color.FromArgb(220, 220, 220)
+    End Sub
+
+    Private Sub LblLaunch_MouseLeave(sender As Object, e As EventArgs)
+        lblLaunch.BackColor = Color.White
+    End Sub
+
+    Private Sub lblCancel_MouseEnter(sender As Object, e As EventArgs)
+        lblCancel.BackColor = Color.FromArgb(220, 220, 220)
+    End Sub
+
+    Private Sub lblCancel_MouseLeave(sender As Object, e As EventArgs)
+        lblCancel.BackColor = Color.White
     End Sub
 
     ''' <summary>

@@ -10,11 +10,19 @@ Partial Public Class Form1
     Private lblTimeRemaining As Label
     Private lblCancel As Label
     Private lblLaunch As Label
+    Private lblChooseDrive As Label
+    Private txtDrive As TextBox
 
     Private lblCancel5 As Label
     Private lblLaunch5 As Label
+    Private lblChooseDrive5 As Label
+    Private lblChooseDest5 As Label
+    Private txtItems5 As TextBox
+    Private txtDest5 As TextBox
+    Private SelectedItems5 As New List(Of String)
 
-    Private ReadOnly C_Win11Hover As Color
+    Private ReadOnly Win11Hover As Color = Color.FromArgb(229, 241, 251)
+    Private ReadOnly Win11Pressed As Color = Color.FromArgb(204, 228, 247)
     Public Property RotationStep As Integer
 
     Private Async Sub LblLaunch3_Click(sender As Object, e As EventArgs)

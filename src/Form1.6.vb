@@ -7,6 +7,15 @@ Imports System.Drawing.Drawing2D
 Partial Public Class Form1
     Inherits Form
 
+    ' user32 : déplacement de la fenêtre sans bordure par sa barre de titre (Windows uniquement)
+    <DllImport("user32.dll")>
+    Private Shared Function ReleaseCapture() As Boolean
+    End Function
+
+    <DllImport("user32.dll")>
+    Private Shared Function SendMessage(hWnd As IntPtr, Msg As Integer, wParam As Integer, lParam As Integer) As Integer
+    End Function
+
     ''' <summary>
     ''' Destination, selection and free space are all checked before any UI state changes, so the
     ''' early exits leave the form as it was.
@@ -284,18 +293,11 @@ Partial Public Class Form1
         Dim startInfo As New ProcessStartInfo("robocopy.exe")
 
         If isDirectory Then
-            ' ArgumentList quotes each entry on its own, so paths containing spaces reach robocopy
-            ' as single arguments.
-            startInfo.ArgumentList.Add(source)
-            startInfo.ArgumentList.Add(destination)
-            startInfo.ArgumentList.Add("/E")
-            startInfo.ArgumentList.Add("/MT:32")
+            ' Each path is quoted, so paths containing spaces reach robocopy as single arguments.
             ' /R:0 and /W:0 turn off retries and waiting, so a locked file is skipped at once
             ' instead of stalling the polling loop. /NP keeps per-file percentages out of the
             ' output.
-            startInfo.ArgumentList.Add("/R:0")
-            startInfo.ArgumentList.Add("/W:0")
-            startInfo.ArgumentList.Add("/NP")
+            startInfo.Arguments = $"""{source}"" ""{destination}"" /E /MT:32 /R:0 /W:0 /NP"
         Else
             ' For a single file, robocopy gets the source folder, the destination folder and the
             ' source file name. The copy therefore keeps the source name, and the file name part
@@ -309,13 +311,7 @@ Partial Public Class Form1
                 Directory.CreateDirectory(destFolder)
             End If
 
-            startInfo.ArgumentList.Add(sourceFolder)
-            startInfo.ArgumentList.Add(destFolder)
-            startInfo.ArgumentList.Add(fileName)
-            startInfo.ArgumentList.Add("/MT:32")
-            startInfo.ArgumentList.Add("/R:0")
-            startInfo.ArgumentList.Add("/W:0")
-            startInfo.ArgumentList.Add("/NP")
+            startInfo.Arguments = $"""{sourceFolder}"" ""{destFolder}"" ""{fileName}"" /MT:32 /R:0 /W:0 /NP"
         End If
 
         startInfo.UseShellExecute = False

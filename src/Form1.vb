@@ -31,11 +31,14 @@ Partial Public Class Form1
     Private WithEvents progressTimer4 As Timer
     Private WithEvents progressTimer5 As Timer
     ' --- Cancellation handling ---
+    Private cancellationTokenSource3 As System.Threading.CancellationTokenSource
     Private cancellationTokenSource4 As System.Threading.CancellationTokenSource
     Private cancellationTokenSource5 As System.Threading.CancellationTokenSource
+    Private isCopying3 As Boolean
     Private isCopying4 As Boolean
     Private isCopying5 As Boolean
-    Private Win11Blue As System.Drawing.Color
+    Private Win11Blue As System.Drawing.Color = Color.FromArgb(0, 120, 212)
+    Private processStart As DateTime
     '----------------------------------------------------------------------
     ' Organisation propre du code pour une meilleure maintenance
     ' Fonctions utilitaires et initialisation
