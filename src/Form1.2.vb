@@ -217,6 +217,8 @@ Partial Public Class Form1
         Using dlg As New DriveSelectionForm()
             If dlg.ShowDialog(Me) = DialogResult.OK Then
                 Me.txtItems3.Text = dlg.SelectedDrive
+                ' Chaque fichier et dossier à la racine du lecteur est copié sous son propre nom.
+                Me.SelectedItems3 = IO.Directory.GetFileSystemEntries(dlg.SelectedDrive).ToList()
                 UpdateLaunchLabelVisibility3()
             End If
         End Using
@@ -246,12 +248,12 @@ Partial Public Class Form1
             Exit Sub
         End If
 
-        forceStopCopy4 = True
+        forceStopCopy3 = True
 
         ' Cancel is skipped when no token source has been created.
-        If cancellationTokenSource4 IsNot Nothing Then cancellationTokenSource4.Cancel()
+        If cancellationTokenSource3 IsNot Nothing Then cancellationTokenSource3.Cancel()
 
-        progressTimer4.Stop()
+        progressTimer3.Stop()
 
         KillRobocopyProcesses()
 
@@ -539,6 +541,7 @@ Partial Public Class Form1
         Using dlg As New DriveSelectionForm1()
             If dlg.ShowDialog(Me) = DialogResult.OK Then
                 Me.txtItems4.Text = dlg.SelectedDrive
+                Me.SelectedItems4 = IO.Directory.GetFileSystemEntries(dlg.SelectedDrive).ToList()
                 UpdateLaunchLabelVisibility4()
             End If
         End Using

@@ -26,7 +26,7 @@ Partial Public Class Form1
     Public Property RotationStep As Integer
 
     Private Async Sub LblLaunch3_Click(sender As Object, e As EventArgs)
-        Dim targetFolder As String = txtDest4.Text.Trim()
+        Dim targetFolder As String = txtDest3.Text.Trim()
 
         If String.IsNullOrWhiteSpace(targetFolder) Then
             MessageBox.Show("Aucune destination sélectionnée.")
@@ -145,7 +145,7 @@ Partial Public Class Form1
         Dim itemSizes As New Dictionary(Of String, Long)
 
         For Each itemPath As String In items
-            If forceStopCopy4 Then
+            If forceStopCopy3 Then
                 Exit For
             End If
 

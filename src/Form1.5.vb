@@ -49,7 +49,7 @@ Partial Public Class Form1
             robocopyProcess = Process.Start(startInfo)
 
             ' Mettre à jour l'UI pour montrer la progression
-            UI(Sub() lblTimeRemaining4.Text = "Copie en cours...")
+            UI(Sub() lblTimeRemaining3.Text = "Copie en cours...")
 
             ' Surveiller le process robocopy
             Do
@@ -324,6 +324,24 @@ Partial Public Class Form1
         End If
 
     End Function
+
+    ''' <summary>
+    ''' Copies one file through a 1 MB buffer, creating or overwriting the destination like
+    ''' File.Copy(…, True). The token is checked before each chunk is written, so a cancel ends in
+    ''' OperationCanceledException and leaves a partly written destination.
+    ''' </summary>
+    Private Sub CopyFileInChunks4(source As String, destination As String, cancellationToken As CancellationToken)
+        Dim buffer(1024 * 1024 - 1) As Byte
+        Using input As New FileStream(source, FileMode.Open, FileAccess.Read),
+              output As New FileStream(destination, FileMode.Create, FileAccess.Write)
+            Dim bytesRead As Integer = input.Read(buffer, 0, buffer.Length)
+            While bytesRead > 0
+                cancellationToken.ThrowIfCancellationRequested()
+                output.Write(buffer, 0, bytesRead)
+                bytesRead = input.Read(buffer, 0, buffer.Length)
+            End While
+        End Using
+    End Sub
 
     ''' <summary>
     ''' Same as CopyWithRobocopy3, but watches forceStopCopy4.
