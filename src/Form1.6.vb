@@ -460,4 +460,47 @@ Partial Public Class Form1
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Generates the WinPE folder beside the program with the Windows ADK's copype when it is
+    ''' missing, then formats the key and writes the WinPE media onto it with MakeWinPEMedia. Each
+    ''' tool is awaited without blocking the UI thread, and an exit code other than 0 throws.
+    ''' </summary>
+    Private Async Function CreateBootableUsb(drive As String) As Task
+        If Not IsAdministrator() Then
+            Throw New UnauthorizedAccessException("Les droits administrateur sont nécessaires pour créer la clé USB bootable.")
+        End If
+
+        Dim winPePath As String = Path.Combine(Application.StartupPath, "WinPE")
+        Dim runTool As Func(Of String, String, Task) =
+            Async Function(fileName As String, arguments As String) As Task
+                Dim startInfo As New ProcessStartInfo(fileName, arguments) With {
+                    .UseShellExecute = False,
+                    .CreateNoWindow = True,
+                    .WindowStyle = ProcessWindowStyle.Hidden
+                }
+                Using toolProcess As Process = Process.Start(startInfo)
+                    Await Task.Run(Sub() toolProcess.WaitForExit())
+                    If toolProcess.ExitCode <> 0 Then
+                        Throw New Exception($"{fileName} a échoué (code {toolProcess.ExitCode}).")
+                    End If
+                End Using
+            End Function
+
+        UI(Sub()
+               progress.Value = 0
+               lblPercent.Text = "0 %"
+           End Sub)
+        SetTargetProgress(5)
+
+        ' Génération de l'environnement WinPE (Windows ADK)
+        If Not Directory.Exists(winPePath) Then
+            Await runTool("copype.cmd", $"amd64 ""{winPePath}""")
+        End If
+        SetTargetProgress(50)
+
+        ' Formatage de la clé et écriture du média WinPE ("E:\" devient "E:")
+        Await runTool("MakeWinPEMedia.cmd", $"/UFD /F ""{winPePath}"" {drive.TrimEnd("\"c)}")
+        SetTargetProgress(95)
+    End Function
+
 End Class
