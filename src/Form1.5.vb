@@ -67,6 +67,11 @@ Partial Public Class Form1
                 End If
             Loop While Not robocopyProcess.HasExited
 
+            ' robocopy's exit code is a bit mask: 8 and above means that something was not copied.
+            If Not forceStopCopy3 AndAlso robocopyProcess.ExitCode >= 8 Then
+                Throw New Exception($"robocopy a échoué (code {robocopyProcess.ExitCode}).")
+            End If
+
         Catch ex As Exception
             Debug.WriteLine($"Erreur Robocopy: {ex.Message}")
             ' Logged and then rethrown so that the caller's Catch shows the message to the user.
@@ -395,6 +400,10 @@ Partial Public Class Form1
                     Exit Do
                 End If
             Loop While Not robocopyProcess.HasExited
+
+            If Not forceStopCopy4 AndAlso robocopyProcess.ExitCode >= 8 Then
+                Throw New Exception($"robocopy a échoué (code {robocopyProcess.ExitCode}).")
+            End If
 
         Catch ex As Exception
             Debug.WriteLine($"Erreur Robocopy: {ex.Message}")

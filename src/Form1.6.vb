@@ -346,6 +346,11 @@ Partial Public Class Form1
                 End If
             Loop Until robocopyProcess.HasExited
 
+            ' robocopy's exit code is a bit mask: 8 and above means that something was not copied.
+            If robocopyProcess.ExitCode >= 8 Then
+                Throw New Exception($"robocopy a échoué (code {robocopyProcess.ExitCode}).")
+            End If
+
         Catch ex As Exception
             ' Throw without an argument rethrows with the original stack trace.
             Debug.WriteLine($"Erreur Robocopy: {ex.Message}")

@@ -84,6 +84,15 @@ Public Class CopyTests
     End Sub
 
     <Test>
+    Public Sub RobocopyFailure_IsRaisedAsAnErrorOnEveryPanel()
+        Dim missing = Path.Combine(root, "absent")
+        For Each copyMethod In {"CopyWithRobocopy3", "CopyWithRobocopy4", "CopyWithRobocopy5"}
+            Dim failure = Assert.Throws(Of Exception)(Sub() RunAsync(form, copyMethod, missing, Path.Combine(destination, "absent"), True), copyMethod)
+            StringAssert.Contains("code 16", failure.Message)
+        Next
+    End Sub
+
+    <Test>
     Public Sub CancelledToken_StopsTheChunkedCopy()
         Dim cancelled As New CancellationTokenSource()
         cancelled.Cancel()
