@@ -502,11 +502,15 @@ Partial Public Class Form1
     End Function
 
     ''' <summary>
-    ''' Confirmation resets panel 6 to its pre-launch layout and re-enables navigation.
+    ''' Confirmation stops the running tool and the progress timer, resets panel 6 to its
+    ''' pre-launch layout and re-enables navigation.
     ''' </summary>
     Private Sub lblCancel_Click(sender As Object, e As EventArgs)
         Dim result = MessageBox.Show("Voulez-vous vraiment annuler la création de la clé USB ?", "Confirmation", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         If result = DialogResult.Yes Then
+            forceStopUsb = True
+            progressTimer.Stop()
+            If usbToolProcess IsNot Nothing AndAlso Not usbToolProcess.HasExited Then usbToolProcess.Kill()
             spinner.Visible = False
             progress.Visible = False
             lblPercent.Visible = False

@@ -12,6 +12,8 @@ Partial Public Class Form1
     Private lblLaunch As Label
     Private lblChooseDrive As Label
     Private txtDrive As TextBox
+    Private forceStopUsb As Boolean
+    Private usbToolProcess As Process
 
     Private lblCancel5 As Label
     Private lblLaunch5 As Label

@@ -435,6 +435,8 @@ Partial Public Class Form1
 
             ' Lancer un processus qui fait le vrai travail de création de la clé bootable
             Await CreateBootableUsb(txtDrive.Text)
+            ' Annuler has already reset the panel.
+            If forceStopUsb Then Exit Sub
 
             ' Si tout se déroule bien
             spinner.Visible = False
@@ -468,9 +470,11 @@ Partial Public Class Form1
     ''' <summary>
     ''' Generates the WinPE folder beside the program with the Windows ADK's copype when it is
     ''' missing, then formats the key and writes the WinPE media onto it with MakeWinPEMedia. Each
-    ''' tool is awaited without blocking the UI thread, and an exit code other than 0 throws.
+    ''' tool is awaited without blocking the UI thread, and an exit code other than 0 throws. Annuler
+    ''' kills the running tool and sets forceStopUsb, and the function then returns quietly.
     ''' </summary>
     Private Async Function CreateBootableUsb(drive As String) As Task
+        forceStopUsb = False
         If Not IsAdministrator() Then
             Throw New UnauthorizedAccessException("Les droits administrateur sont nécessaires pour créer la clé USB bootable.")
         End If
@@ -484,8 +488,10 @@ Partial Public Class Form1
                     .WindowStyle = ProcessWindowStyle.Hidden
                 }
                 Using toolProcess As Process = Process.Start(startInfo)
+                    usbToolProcess = toolProcess
                     Await Task.Run(Sub() toolProcess.WaitForExit())
-                    If toolProcess.ExitCode <> 0 Then
+                    usbToolProcess = Nothing
+                    If toolProcess.ExitCode <> 0 AndAlso Not forceStopUsb Then
                         Throw New Exception($"{fileName} a échoué (code {toolProcess.ExitCode}).")
                     End If
                 End Using
@@ -500,11 +506,15 @@ Partial Public Class Form1
         ' Génération de l'environnement WinPE (Windows ADK)
         If Not Directory.Exists(winPePath) Then
             Await runTool("copype.cmd", $"amd64 ""{winPePath}""")
+            ' A generation stopped half-way is removed, so that the next launch generates it again.
+            If forceStopUsb AndAlso Directory.Exists(winPePath) Then Directory.Delete(winPePath, True)
         End If
+        If forceStopUsb Then Return
         SetTargetProgress(50)
 
         ' Formatage de la clé et écriture du média WinPE ("E:\" devient "E:")
         Await runTool("MakeWinPEMedia.cmd", $"/UFD /F ""{winPePath}"" {drive.TrimEnd("\"c)}")
+        If forceStopUsb Then Return
         SetTargetProgress(95)
     End Function
 
