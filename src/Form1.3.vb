@@ -595,6 +595,19 @@ Partial Public Class Form1
         Return size
     End Function
 
+    ''' <summary>
+    ''' Free space of the drive that holds path. A drive that can't be read, such as one removed
+    ''' since it was chosen, is reported to the user and gives -1.
+    ''' </summary>
+    Private Function GetAvailableFreeSpace(path As String) As Long
+        Try
+            Return New DriveInfo(path).AvailableFreeSpace
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, "Erreur", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return -1
+        End Try
+    End Function
+
     ' Convert bytes to gigabytes
     Private Function BytesToGB(bytes As Long) As Double
         ' Uses binary units, rounded to 2 decimals. Example: 1 610 612 736 bytes gives 1.5.

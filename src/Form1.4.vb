@@ -54,8 +54,8 @@ Partial Public Class Form1
 
         ' DriveInfo reports free space for the whole volume that holds the destination, not for
         ' the folder.
-        Dim driveInfo As New DriveInfo(targetFolder)
-        Dim availableFreeSpace As Long = driveInfo.AvailableFreeSpace
+        Dim availableFreeSpace As Long = GetAvailableFreeSpace(targetFolder)
+        If availableFreeSpace < 0 Then Return
 
         ' Both values are in bytes. Free space exactly equal to the total passes.
         If availableFreeSpace < totalSize Then

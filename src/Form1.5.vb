@@ -108,8 +108,8 @@ Partial Public Class Form1
             End If
         Next
 
-        Dim destDriveInfo As New DriveInfo(destinationDrive)
-        Dim availableSpace As Long = destDriveInfo.AvailableFreeSpace
+        Dim availableSpace As Long = GetAvailableFreeSpace(destinationDrive)
+        If availableSpace < 0 Then Return
 
         ' Compares the raw sum of source bytes with free space, and an exact match passes.
         If availableSpace < totalSize Then

@@ -44,8 +44,8 @@ Partial Public Class Form1
             End If
         Next
 
-        Dim destDrive As New DriveInfo(destinationDrive)
-        Dim availableSpace As Long = destDrive.AvailableFreeSpace
+        Dim availableSpace As Long = GetAvailableFreeSpace(destinationDrive)
+        If availableSpace < 0 Then Exit Sub
 
         ' Equal sizes pass, so 10 GB to copy onto 10 GB free is accepted. Items that are neither a
         ' file nor a folder add nothing to the total.
@@ -378,8 +378,8 @@ Partial Public Class Form1
         Else
             ' Vérifier l'espace disponible sur la clé USB
             Dim folderSize As Long = GetDirectorySize(winPePath)
-            Dim drive As DriveInfo = New DriveInfo(txtDrive.Text)
-            Dim freeSpace As Long = drive.AvailableFreeSpace
+            Dim freeSpace As Long = GetAvailableFreeSpace(txtDrive.Text)
+            If freeSpace < 0 Then Exit Sub
 
             ' Conversion en Go pour une meilleure lisibilité
             Dim folderSizeGB As Double = BytesToGB(folderSize)
