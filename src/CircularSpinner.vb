@@ -84,4 +84,9 @@ Public Class CircularSpinner
         angle = (angle + 6) Mod 360
         Invalidate()
     End Sub
+
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        If disposing Then tmr.Dispose()
+        MyBase.Dispose(disposing)
+    End Sub
 End Class
