@@ -32,7 +32,6 @@ Partial Public Class Form1
     Dim forceStopCopy5 As Boolean
     Dim targetPercent5 As Integer
     Dim targetPercent As Integer
-    Private ReadOnly C_Win11Blue As Color = Color.FromArgb(0, 120, 212)
 
     ' --- Panel3 ---
     ' Crée les contrôles de sélection du lecteur dans Panel3
@@ -103,7 +102,7 @@ Partial Public Class Form1
         .Width = 160,
         .Height = 44,
         .TextAlign = ContentAlignment.MiddleCenter,
-        .ForeColor = Me.C_Win11Blue,
+        .ForeColor = Me.Win11Blue,
         .BackColor = Color.White,
         .Cursor = Cursors.Hand,
         .Visible = False,
@@ -118,7 +117,7 @@ Partial Public Class Form1
         .Width = 170,
         .Height = 44,
         .TextAlign = ContentAlignment.MiddleCenter,
-        .ForeColor = Me.C_Win11Blue,
+        .ForeColor = Me.Win11Blue,
         .BackColor = Color.White,
         .Cursor = Cursors.Hand,
         .Visible = False,
@@ -441,7 +440,7 @@ Partial Public Class Form1
         .Width = 160,
         .Height = 44,
         .TextAlign = ContentAlignment.MiddleCenter,
-        .ForeColor = Me.C_Win11Blue,
+        .ForeColor = Me.Win11Blue,
         .BackColor = Color.White,
         .Cursor = Cursors.Hand,
         .Visible = False,
@@ -457,7 +456,7 @@ Partial Public Class Form1
         .Width = 170,
         .Height = 44,
         .TextAlign = ContentAlignment.MiddleCenter,
-        .ForeColor = Me.C_Win11Blue,
+        .ForeColor = Me.Win11Blue,
         .BackColor = Color.White,
         .Cursor = Cursors.Hand,
         .Visible = False,
