@@ -45,7 +45,7 @@ Partial Public Class Form1
         .Height = 160,
         .TextAlign = ContentAlignment.MiddleCenter,
         .Cursor = Cursors.Hand,
-        .Name = "lblChooseDrive4"
+        .Name = "lblChooseDrive3"
     }
         Panel3.Controls.Add(Me.lblChooseDrive3)
 
