@@ -142,7 +142,7 @@ Partial Public Class Form1
         forceStopCopy3 = False
         If Not destinationDrive.EndsWith("\") Then destinationDrive &= "\"
 
-        Dim totalItems As Integer
+        Dim currentItemCount As Integer
         Dim totalSize As Long = 0
         Dim itemSizes As New Dictionary(Of String, Long)
 
@@ -152,8 +152,7 @@ Partial Public Class Form1
             End If
 
             If File.Exists(itemPath) Then
-                Dim fileInfo As New FileInfo(itemPath)
-                Dim fileSize As Long = fileInfo.Length
+                Dim fileSize As Long = New FileInfo(itemPath).Length
                 ' Dictionary.Add throws if the same path appears twice in items, so the selection
                 ' must hold distinct paths.
                 itemSizes.Add(itemPath, fileSize)
@@ -174,29 +173,29 @@ Partial Public Class Form1
            End Sub)
 
         Dim copiedSize As Long = 0
-        totalItems = 0
-        Dim totalItemsCount As Integer = items.Count
+        currentItemCount = 0
+        Dim totalItems As Integer = items.Count
 
         For Each itemPath As String In items
             ' The stop flag is read only between items. An item already being copied runs to
             ' completion.
             If forceStopCopy3 Then Exit For
 
-            totalItems += 1
+            currentItemCount += 1
             Dim itemName As String = Path.GetFileName(itemPath)
 
             ' Update progress before each item to provide immediate feedback
             UI(Sub()
-                   lblTimeRemaining3.Text = $"({totalItems}/{totalItemsCount}) Copie de {itemName}..."
+                   lblTimeRemaining3.Text = $"({currentItemCount}/{totalItems}) Copie de {itemName}..."
                End Sub)
 
             ' Calculate a percentage that advances but never completes until all are done
-            Dim percent As Integer = CInt((totalItems / CDbl(totalItemsCount)) * 95)
+            Dim itemProgress As Integer = CInt((currentItemCount / totalItems) * 95)
             ' This sets only the label, from the item count and capped at 95: item 2 of 4 gives 2
             ' / 4 * 95 = 47.5, which CInt rounds to 48. The size-based value written after the
             ' item replaces it, so the label can move backwards.
             UI(Sub()
-                   lblPercent3.Text = $"{percent} %"
+                   lblPercent3.Text = $"{itemProgress} %"
                    PositionPanel3Controls()
                    Threading.Thread.Sleep(500) ' Small delay for UI update
                End Sub)
@@ -221,26 +220,26 @@ Partial Public Class Form1
             End If
 
             ' Calculate percentage based on actual size copied vs total size
-            Dim percent2 As Integer
+            Dim progressPercentage As Integer
             ' totalSize is zero when every item is empty or missing. The count is used instead, so
             ' 3 of 4 items gives 75.
             If totalSize > 0 Then
                 ' This uses bytes copied against total bytes, so 300 MB of 1200 MB gives 25. It is
                 ' capped at 99 below, and 100 is only written once the loop has finished without a
                 ' forced stop.
-                percent2 = CInt((copiedSize / CDbl(totalSize)) * 100)
+                progressPercentage = CInt((copiedSize / totalSize) * 100)
             Else
                 ' Fallback to item count if sizes couldn't be determined
-                percent2 = CInt((totalItems / CDbl(totalItemsCount)) * 100)
+                progressPercentage = CInt((currentItemCount / totalItems) * 100)
             End If
 
             ' Make sure we don't reach 100% until actually done
-            percent2 = Math.Min(percent2, 99)
+            progressPercentage = Math.Min(progressPercentage, 99)
 
             ' Update progress after each item is complete
             UI(Sub()
-                   lblPercent3.Text = $"{percent2} %"
-                   progress3.Value = percent2
+                   lblPercent3.Text = $"{progressPercentage} %"
+                   progress3.Value = progressPercentage
                    PositionPanel3Controls()
                End Sub)
 
