@@ -218,7 +218,7 @@ Partial Public Class Form1
 
         ' Calculer la taille totale à copier et créer la liste de tous les fichiers
         Dim totalSize As Long = 0
-        Dim filesToProcess As New Dictionary(Of String, Long)
+        Dim itemSizes As New Dictionary(Of String, Long)
 
         For Each item In items
             If forceStopCopy4 Then Return
@@ -226,11 +226,11 @@ Partial Public Class Form1
             If File.Exists(item) Then
                 Dim fileSize As Long = New FileInfo(item).Length
                 ' Dictionary.Add throws if the same path appears twice in items.
-                filesToProcess.Add(item, fileSize)
+                itemSizes.Add(item, fileSize)
                 totalSize += fileSize
             ElseIf Directory.Exists(item) Then
                 Dim dirSize As Long = GetDirectorySize(item)
-                filesToProcess.Add(item, dirSize)
+                itemSizes.Add(item, dirSize)
                 totalSize += dirSize
             End If
         Next
@@ -282,10 +282,10 @@ Partial Public Class Form1
             End If
 
             ' Mettre à jour le compteur total
-            If filesToProcess.ContainsKey(item) Then
+            If itemSizes.ContainsKey(item) Then
                 ' Items that were neither file nor folder are absent from the dictionary and add
                 ' no bytes.
-                totalBytesCopied += filesToProcess(item)
+                totalBytesCopied += itemSizes(item)
             End If
 
             ' Mise à jour basée sur la taille réelle

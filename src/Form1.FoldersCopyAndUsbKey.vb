@@ -188,7 +188,7 @@ Partial Public Class Form1
 
         ' Variables pour le suivi de la progression précise
         Dim bytesCopied As Long = 0
-        Dim currentFileIndex As Integer = 0
+        Dim currentItemCount As Integer = 0
         Dim totalItems As Integer = items.Count
 
         For Each item In items
@@ -196,23 +196,23 @@ Partial Public Class Form1
                 Exit Function
             End If
 
-            currentFileIndex += 1
-            Dim fileName As String = Path.GetFileName(item)
+            currentItemCount += 1
+            Dim itemName As String = Path.GetFileName(item)
 
             ' Mettre à jour le statut
-            UI(Sub() lblTimeRemaining5.Text = "Copie de : " & fileName)
+            UI(Sub() lblTimeRemaining5.Text = "Copie de : " & itemName)
 
             ' Progression cible selon le nombre d'éléments traités
-            Dim targetProgress As Integer = CInt(currentFileIndex / totalItems * 95)
+            Dim targetProgress As Integer = CInt(currentItemCount / totalItems * 95)
             ' Progress by item count is scaled to 95 so the final step to 100 stays separate. With
             ' 3 items the targets are 32, 63 and 95, because CInt rounds to the nearest integer.
             UI(Sub() SetTargetProgress5(targetProgress))
 
             ' Existence is checked again at copy time. An item that disappeared after the size
-            ' pass is skipped but still advances currentFileIndex.
+            ' pass is skipped but still advances currentItemCount.
             If File.Exists(item) Then
                 ' Copier un fichier individuel
-                Dim destFile As String = Path.Combine(destinationDrive, fileName)
+                Dim destFile As String = Path.Combine(destinationDrive, itemName)
 
                 ' Vérifier si un fichier avec le même nom existe déjà
                 destFile = GetUniqueFileName(destFile)
@@ -225,7 +225,7 @@ Partial Public Class Form1
                                End Sub)
             ElseIf Directory.Exists(item) Then
                 ' Copier un dossier entier
-                Dim destDir As String = Path.Combine(destinationDrive, fileName)
+                Dim destDir As String = Path.Combine(destinationDrive, itemName)
 
                 ' Vérifier si un dossier avec le même nom existe déjà
                 destDir = GetUniqueDirectoryName(destDir)
@@ -243,24 +243,24 @@ Partial Public Class Form1
 
             ' Calculer le pourcentage bien que le timer le fasse
             ' Ce calcul sert d'indicateur secondaire en cas de problème avec le timer
-            Dim currentFileBytes As Integer
+            Dim progressPercentage As Integer
             ' When every item is empty or missing the total is 0, so the percentage falls back to
             ' the item count and avoids dividing by zero.
             If totalSizeToCopy > 0 Then
                 ' Dividing two Long values with / gives a Double, so nothing is truncated: 2 GB
                 ' copied of 8 GB gives 25.
-                currentFileBytes = CInt(bytesCopied / totalSizeToCopy * 100)
+                progressPercentage = CInt(bytesCopied / totalSizeToCopy * 100)
             Else
                 ' Fallback sur calcul par nombre d'éléments
-                currentFileBytes = CInt(currentFileIndex / totalItems * 100)
+                progressPercentage = CInt(currentItemCount / totalItems * 100)
             End If
 
             ' S'assurer que la progression ne dépasse pas 99% (réservée pour la finalisation)
-            currentFileBytes = Math.Min(currentFileBytes, 99)
+            progressPercentage = Math.Min(progressPercentage, 99)
 
             ' Positionner le spinner après avoir changé le texte
             UI(Sub()
-                   lblPercent5.Text = currentFileBytes & " %"
+                   lblPercent5.Text = progressPercentage & " %"
                    PositionPanel5Controls()
                End Sub)
 
