@@ -587,10 +587,9 @@ Partial Public Class Form1
         Dim size As Long = 0
         ' Every file under the folder is listed up front, so one unreadable subfolder makes the
         ' whole call throw. An empty folder returns 0.
-        Dim dirs = Directory.GetFiles(path, "*", SearchOption.AllDirectories)
-        For Each file In dirs
-            Dim info As New FileInfo(file)
-            size += info.Length
+        Dim files = Directory.GetFiles(path, "*", SearchOption.AllDirectories)
+        For Each file In files
+            size += New FileInfo(file).Length
         Next
         Return size
     End Function
