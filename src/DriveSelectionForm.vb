@@ -51,8 +51,6 @@ Public Class DriveSelectionForm
         AddHandler btnCancel.Click, AddressOf BtnCancel_Click
         Me.Controls.Add(btnCancel)
 
-        Dim yPos As Integer = 20
-
         LoadDrives()
     End Sub
 
