@@ -268,7 +268,6 @@ Partial Public Class Form1
                End Sub)
 
             If File.Exists(item) Then
-                ' Pour les fichiers individuels, utiliser la nouvelle approche
                 Dim destPath As String = Path.Combine(destinationDrive, itemName)
                 destPath = GetUniqueFileName(destPath)
                 ' Task.Run keeps the chunked copy off the UI thread.

@@ -573,7 +573,7 @@ Partial Public Class Form1
 #End Region
 
 #Region "Common methods"
-    ' Add UI method for Invoke actions
+    ' Runs action on the UI thread
     Private Sub UI(action As Action)
         If InvokeRequired Then
             Invoke(action)

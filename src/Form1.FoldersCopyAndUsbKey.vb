@@ -272,10 +272,10 @@ Partial Public Class Form1
             Await Task.Delay(50)
         Next
 
-        ' Utiliser UI au lieu d'Invoke pour la mise à jour finale
+        ' Mise à jour finale
         If Not forceStopCopy5 Then
             UI(Sub()
-                   SetTargetProgress5(100) ' Utiliser SetTargetProgress5 au lieu de définir directement
+                   SetTargetProgress5(100)
                    progress5.Value = 100
                    lblPercent5.Text = "100 %"
                    PositionPanel5Controls() ' Repositionner seulement le spinner après avoir modifié le texte

@@ -40,7 +40,6 @@ Partial Public Class Form1
     Private Win11Blue As System.Drawing.Color = Color.FromArgb(0, 120, 212)
     Private processStart As DateTime
     '----------------------------------------------------------------------
-    ' Organisation propre du code pour une meilleure maintenance
     ' Fonctions utilitaires et initialisation
     '----------------------------------------------------------------------
 
