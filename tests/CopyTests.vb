@@ -72,10 +72,7 @@ Public Class CopyTests
         ' The first item is being copied when the call returns; Annuler sets the flag then.
         Dim copy = DirectCast(CallMethod(form, "CopySelectedItemsToDestination3", items, destination, CancellationToken.None), Task)
         SetMember(form, "forceStopCopy3", True)
-        While Not copy.IsCompleted
-            Application.DoEvents()
-            Thread.Sleep(10)
-        End While
+        WaitFor(copy, "CopySelectedItemsToDestination3")
 
         Assert.IsTrue(File.Exists(Path.Combine(destination, "notes.txt")))
         Assert.IsFalse(Directory.Exists(Path.Combine(destination, "photos")))

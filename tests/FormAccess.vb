@@ -41,7 +41,10 @@ Module FormAccess
     End Sub
 
     Sub RunAsync(target As Object, name As String, ParamArray args() As Object)
-        Dim task = DirectCast(CallMethod(target, name, args), Task)
+        WaitFor(DirectCast(CallMethod(target, name, args), Task), name)
+    End Sub
+
+    Sub WaitFor(task As Task, name As String)
         Dim deadline = DateTime.Now.AddMinutes(1)
         While Not task.IsCompleted AndAlso DateTime.Now < deadline
             Application.DoEvents()
